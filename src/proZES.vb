@@ -483,7 +483,7 @@ Module ProZES
                     Case "LN"
                         edh = lognormal(rnd, xpars(j, 0), xpars(j, 1))
                     Case Else
-                        MessageBox.Show("Unknown probability distribution for dose - " + xtype(j).ToString("D"), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
+                        MessageBox.Show("Unknown probability distribution for dose - " + xdist(j), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
                         report.error_message = (New String() {"Gestopt wegen Fehler: unbekannter Dosisverteilungstyp", "Stopped by error: unknown type of dose distribution"})(ixLang) + vbCrLf
                         Return report
                 End Select

@@ -578,10 +578,6 @@ Partial Public Class Top
         UIculture = New CultureInfo(pzuiculture, False)
         Thread.CurrentThread.CurrentCulture = APculture
         Thread.CurrentThread.CurrentUICulture = UIculture
-        ' This raises LanguageSelect_SelectionChanged, which sets ixLang and the thread cultures
-        ' again and labels all controls.
-        LanguageSelect.SelectedIndex = langIndex
-        Me.DataContext = Me
         ' Incidence data must exist before a cancer is selected, because the cancer handler scans
         ' it for the first year of diagnosis. Likewise RadiationTypeList must exist before the
         ' year and cancer selections, whose handlers use its items 1 and 2.
@@ -590,6 +586,15 @@ Partial Public Class Top
         by_list = BirthYears(1900)
         dy_list = DiagnoseYears(1980)
         RadiationTypeList = GetRadiationTypes()
+        ' The exposure list, too, must exist before the cancer selection, whose handler reads it. All
+        ' lists, lang_list among them, exist before the DataContext is set, so that their bindings
+        ' see them before anything is selected in them.
+        exposure_list = New ObjectModel.ObservableCollection(Of exposure)
+        exposure_list.Add(New exposure(1))
+        Me.DataContext = Me
+        ' This raises LanguageSelect_SelectionChanged, which sets ixLang and the thread cultures
+        ' again and labels all controls.
+        LanguageSelect.SelectedIndex = langIndex
         selectBirthyear.SelectedIndex = by_list.IndexOf(1940)
         selectDiagnoseyear.SelectedIndex = dy_list.IndexOf(2010)
         xRT.SelectedIndex = 0
@@ -605,8 +610,6 @@ Partial Public Class Top
         chkSmkUnknown.IsChecked = True
         RadioButton3.IsChecked = True  ' smoker status unknown
         SampleSize.Value = 5000
-        exposure_list = New ObjectModel.ObservableCollection(Of exposure)
-        exposure_list.Add(New exposure(1))
         ExposureTable.SelectedIndex = 0
 
         result = Nothing
