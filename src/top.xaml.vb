@@ -672,7 +672,7 @@ Partial Public Class Top
 
 
     Private Shared _ixLang As Integer
-    Public Shared Property ixLang As Integer 'Sprachenindex: 0=Deutsch, 1=englisch etc..
+    Public Shared Property ixLang As Integer 'Sprachenindex: 0=Deutsch, 1=englisch (auch für alle anderen Sprachen)
         Get
             Return _ixLang
         End Get
@@ -1557,7 +1557,7 @@ Partial Public Class Top
 
     Private Sub ChangeUILanguage(x As Integer)
         ' x indexes two-entry arrays, German at 0 and English at 1.
-        Dim xmlLanguage As Markup.XmlLanguage = Markup.XmlLanguage.GetLanguage(New String() {"de-DE", "en-US"}(x))
+        Dim xmlLanguage As Markup.XmlLanguage = Markup.XmlLanguage.GetLanguage(UIculture.Name)
         pzver = VersionNumber & pzvername(x)
         MenuFile.Header = New String() {"Daten", "Files"}(x)
         MenuFileOpen.Header = New String() {"Öffnen...", "Open"}(x)
@@ -1681,9 +1681,11 @@ Partial Public Class Top
     End Sub
 
     Private Sub LanguageSelect_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles LanguageSelect.SelectionChanged
-        ixLang = LanguageSelect.SelectedIndex
+        ' Only German and English have texts, so every other entry shows English (ixLang 1),
+        ' while the thread cultures follow the entry chosen.
+        ixLang = Math.Min(LanguageSelect.SelectedIndex, 1)
         Dim cultureName As String
-        Select Case ixLang
+        Select Case LanguageSelect.SelectedIndex
             Case 0 : cultureName = "de-DE"
             Case 1 : cultureName = "en-US"
             Case 2 : cultureName = "fr-FR"
@@ -2106,9 +2108,9 @@ Partial Public Class Top
                     Case ".xlsx"
                         xls.Save(fn, FlexCel.Core.TFileFormats.Xlsx)
                     Case ".csv"
-                        ' German culture writes semicolons and all others write commas. Input_Data
-                        ' splits CSV with the current culture's list separator instead.
-                        If CultureInfo.CurrentCulture.TwoLetterISOLanguageName = "de" Then                    ' in German format semicolon separator
+                        ' Semicolons where the culture's list separator is one and commas otherwise,
+                        ' as Input_Data splits CSV with the current culture's list separator.
+                        If CultureInfo.CurrentCulture.TextInfo.ListSeparator = ";" Then
                             xls.Save(fn, FlexCel.Core.TFileFormats.Text, ";"c)
                         Else
                             xls.Save(fn, FlexCel.Core.TFileFormats.Text, ","c)
