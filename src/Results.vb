@@ -364,240 +364,246 @@ Public Class Results
         Try
             ' FileMode.Create overwrites an existing file of the same name.
             fileoutput = New IO.FileStream(saveFileDialog.FileName, IO.FileMode.Create)
-        Catch ex As IO.IOException
+        Catch ex As Exception When TypeOf ex Is IO.IOException Or TypeOf ex Is UnauthorizedAccessException
             MessageBox.Show({"Fehler bei Öffnung die Datei: ", "Cannot open file: "}(x) & saveFileDialog.FileName &
             {"Ist die Datei in andere Programme geöffnet?", "Is it opened in other application?"}(x), "Error", MessageBoxButton.OK, MessageBoxImage.Error)
             Return OK
         End Try
 
         pdfWriter.BeginDoc(fileoutput)
+        Try
 
-        ' define fonts for the PDF file
-        Dim Font1 = FlexCel.Core.TUIFont.Create("Consolas", 10)
-        Dim Font2 = FlexCel.Core.TUIFont.Create("Consolas", 10, FlexCel.Core.TUIFontStyle.Bold)
-        Dim Font3 = FlexCel.Core.TUIFont.Create("Consolas", 9)
-        Dim Font4 = FlexCel.Core.TUIFont.Create("Consolas", 9, FlexCel.Core.TUIFontStyle.Bold)
-        Dim Font4a = FlexCel.Core.TUIFont.Create("Calibri", 11)
-        Dim Font5 = FlexCel.Core.TUIFont.Create("Calibri", 11, FlexCel.Core.TUIFontStyle.Bold)
-        Dim Font6 = FlexCel.Core.TUIFont.Create("Calibri", 9)
-        Dim Font7 = FlexCel.Core.TUIFont.Create("Calibri", 10, FlexCel.Core.TUIFontStyle.Bold)
-        Dim Font7a = FlexCel.Core.TUIFont.Create("Times New Roman", 12)
-        Dim Font8 = FlexCel.Core.TUIFont.Create("Calibri", 14)
+            ' define fonts for the PDF file
+            Dim Font1 = FlexCel.Core.TUIFont.Create("Consolas", 10)
+            Dim Font2 = FlexCel.Core.TUIFont.Create("Consolas", 10, FlexCel.Core.TUIFontStyle.Bold)
+            Dim Font3 = FlexCel.Core.TUIFont.Create("Consolas", 9)
+            Dim Font4 = FlexCel.Core.TUIFont.Create("Consolas", 9, FlexCel.Core.TUIFontStyle.Bold)
+            Dim Font4a = FlexCel.Core.TUIFont.Create("Calibri", 11)
+            Dim Font5 = FlexCel.Core.TUIFont.Create("Calibri", 11, FlexCel.Core.TUIFontStyle.Bold)
+            Dim Font6 = FlexCel.Core.TUIFont.Create("Calibri", 9)
+            Dim Font7 = FlexCel.Core.TUIFont.Create("Calibri", 10, FlexCel.Core.TUIFontStyle.Bold)
+            Dim Font7a = FlexCel.Core.TUIFont.Create("Times New Roman", 12)
+            Dim Font8 = FlexCel.Core.TUIFont.Create("Calibri", 14)
 
-        Dim brushBlack = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.Black)
-        Dim brushGray = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.Gray)
-        Dim brushBlue = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.LightSteelBlue)
-        Dim brushDBlue = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.DarkBlue)
-        Dim brushDRed = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.IndianRed)
-        Dim brushDGreen = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.DarkSeaGreen)
-        Dim brushDGyellowgreen = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.DarkOliveGreen)
-        Dim brushLGray = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.LightGray)
+            Dim brushBlack = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.Black)
+            Dim brushGray = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.Gray)
+            Dim brushBlue = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.LightSteelBlue)
+            Dim brushDBlue = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.DarkBlue)
+            Dim brushDRed = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.IndianRed)
+            Dim brushDGreen = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.DarkSeaGreen)
+            Dim brushDGyellowgreen = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.DarkOliveGreen)
+            Dim brushLGray = FlexCel.Core.TUISolidBrush.Create(FlexCel.Core.Colors.LightGray)
 
-        ' Relative paths, so the images are read from the current working directory.
-        Dim PicA4 = FlexCel.Core.TUIImage.FromFile("a.dat")
-        Dim PicA4A = FlexCel.Core.TUIImage.FromFile("b.dat")
-        Dim PicA4B = FlexCel.Core.TUIImage.FromFile("cd.dat")
-        Dim PicA4BR = FlexCel.Core.TUIImage.FromFile("ce.dat")
+            ' Relative paths, so the images are read from the current working directory.
+            Dim PicA4 = FlexCel.Core.TUIImage.FromFile("a.dat")
+            Dim PicA4A = FlexCel.Core.TUIImage.FromFile("b.dat")
+            Dim PicA4B = FlexCel.Core.TUIImage.FromFile("cd.dat")
+            Dim PicA4BR = FlexCel.Core.TUIImage.FromFile("ce.dat")
 
-        ' Text is indented 12 points inside the bands, which start at startx.
-        Dim cx = startx + 12
-        Dim cy = columnx + 12
+            ' Text is indented 12 points inside the bands, which start at startx.
+            Dim cx = startx + 12
+            Dim cy = starty + 12
 
-        Dim dy = 14
+            Dim dy = 14
 
-        ' Logotype:
-        pdfWriter.DrawImage(PicA4, New FlexCel.Core.TUIRectangle(startx, cy, 77, 31), Nothing)
+            ' Logotype:
+            pdfWriter.DrawImage(PicA4, New FlexCel.Core.TUIRectangle(startx, cy, 77, 31), Nothing)
 
-        Dim s0, s1, s2 As String
-        If x = 0 Then
-            s0 = "Programm zur Berechnung der Zusammenhangswahrscheinlichkeit"
-            s1 = "einer Erkrankung und einer Strahlenexposition"
-            s2 = ""
-        Else
-            s0 = "Program for calculation of probability of association"
-            s1 = "between disease and radiation exposure"
-            s2 = ""
-        End If
-
-        cy += dy
-        pdfWriter.DrawString(s0, Font8, brushBlack, startx + 90, cy)
-        cy += dy
-        pdfWriter.DrawString(s1, Font8, brushBlack, startx + 90, cy)
-        cy += dy
-        pdfWriter.DrawString(s2, Font8, brushBlack, startx + 90, cy)
-
-        ' Separate line:
-        cy += dy
-        pdfWriter.FillRectangle(brushBlue, startx, cy, columnwidth, 15)
-
-        ' Disease information:
-        cy += 0.7 * dy
-        pdfWriter.DrawString({"Erkrankungsdaten:", "Disease information:"}(x), Font5, brushDBlue, cx, cy)
-        ' Line spacing changes per section: 14 for the header, 12 for the disease data, 10 for
-        ' parameters and exposures, 14 for results and 10 for the footer.
-        dy = 12
-        cy += 1.5 * dy
-        Dim field() = Inf_Diagnose.Split(New [Char]() {"|"c})
-        pdfWriter.DrawString({"             Diagnose: ", "            Diagnosis: "}(x) & field(0), Font1, brushBlack, cx, cy)
-        cy += dy
-        pdfWriter.DrawString({"           ICD10-Kode: ", "           ICD10-code: "}(x) & field(1).Split(New [Char]() {":"c})(1), Font1, brushBlack, cx, cy)
-        cy += dy
-        pdfWriter.DrawString({"           Geschlecht: ", "               Gender: "}(x) & Inf_GG, Font1, brushBlack, cx, cy)
-        cy += dy
-        pdfWriter.DrawString({"         Kalenderjahr: ", "        Calendar year: "}(x) & Inf_CY.ToString("D"), Font1, brushBlack, cx, cy)
-        cy += dy
-        pdfWriter.DrawString({" Alter bei Erkrankung: ", "     Age at diagnosis: "}(x) & Inf_AA.ToString("F1"), Font1, brushBlack, cx, cy)
-        cy += dy
-
-        ' Separate line:
-        pdfWriter.FillRectangle(brushBlue, startx, cy, columnwidth, 13)
-
-        ' Other parameters:
-        dy = 10
-        cy += dy
-        pdfWriter.DrawString({"Weitere Parameter", "Other parameters"}(x), Font7, brushDBlue, cx, cy)
-        ' 0.5 * 10 = 5 adds a half-line gap below the section title.
-        cy += 0.5 * dy
-        If Inf_PZ_code = 34 Then
-            Select Case smk_status
-
-                Case < 0
-                    cy += dy
-                    pdfWriter.DrawString({"                 Rauchverhalten: unbekannt", "                 Smoking status: unknown"}(x), Font3, brushBlack, cx, cy)
-
-                Case 0
-                    cy += dy
-                    pdfWriter.DrawString({"                 Rauchverhalten: nie-Raucher", "                 Smoking status: never-smoker"}(x), Font3, brushBlack, cx, cy)
-
-                Case > 0
-                    cy += dy
-                    pdfWriter.DrawString({"                 Rauchverhalten: jemals-Raucher", "                 Smoking status: ever-smoker"}(x), Font3, brushBlack, cx, cy)
-                    cy += dy
-                    pdfWriter.DrawString({"          Rauchintensität [ZpT]: ", "        Smoking intensity [cpd]: "}(x) & smk_cpd.ToString("F1"), Font3, brushBlack, cx, cy)
-                    cy += dy
-                    pdfWriter.DrawString({"              Rauchdauer [Jahr]: ", "             Time smoked [year]: "}(x) & smk_time_smoked.ToString("F0"), Font3, brushBlack, cx, cy)
-                    cy += dy
-                    pdfWriter.DrawString({"  Zeit als nicht-Raucher [Jahr]: ", " Time since quit smoking [year]: "}(x) & smk_time_quit.ToString("F0"), Font3, brushBlack, cx, cy)
-
-            End Select
-
-        End If
-        cy += dy
-        pdfWriter.DrawString({"              Stichprobenumfang: ", "          Size of random sample: "}(x) & sample_size.ToString("D"), Font3, brushBlack, cx, cy)
-        cy += dy
-        pdfWriter.DrawString({"Startwert des Zufallsgenerators: ", "                    Random seed: "}(x) & random_seed.ToString("D"), Font3, brushBlack, cx, cy)
-        cy += dy
-
-        ' Exposure history:
-        pdfWriter.FillRectangle(brushBlue, startx, cy, columnwidth, 13)
-        cy += dy
-        pdfWriter.DrawString({"Expositionsgeschichte", "Exposure history"}(x), Font7, brushDBlue, cx, cy)
-        cy += 0.5 * dy
-
-        cy += dy
-        pdfWriter.DrawString({"Nr. Alter Dauer(St) Strahlungsart   Dosiseinheit  Dosisverteilung Par1    Par2    Par3", "No. Age   Time(hr)  Radiation type  Dose unit     Dose distr.     Par1    Par2    Par3"}(x), Font4, brushBlack, cx, cy)
-
-        For i As Integer = 0 To Nx - 1
-
-            Dim a As String
-            If x_AX(i) < 0.0 Then
-                a = "  -  "
+            Dim s0, s1, s2 As String
+            If x = 0 Then
+                s0 = "Programm zur Berechnung der Zusammenhangswahrscheinlichkeit"
+                s1 = "einer Erkrankung und einer Strahlenexposition"
+                s2 = ""
             Else
-                a = String.Format("{0,5:F1}", x_AX(i))
+                s0 = "Program for calculation of probability of association"
+                s1 = "between disease and radiation exposure"
+                s2 = ""
             End If
 
-            Dim s = "{0,-2:d} {1,5} {2,9:G}  {3,-22} {4,-5} {5,-10}   {6,7:G} {7,7:G} {8,7:G} "
-            s = String.Format(s, i + 1, a, x_dT(i), rtout(x_RT(i)), dunit(x_RT(i)), ddistr(x_DD(i)),
-                    x_P1(i), x_P2(i), x_P3(i))
+            cy += dy
+            pdfWriter.DrawString(s0, Font8, brushBlack, startx + 90, cy)
+            cy += dy
+            pdfWriter.DrawString(s1, Font8, brushBlack, startx + 90, cy)
+            cy += dy
+            pdfWriter.DrawString(s2, Font8, brushBlack, startx + 90, cy)
+
+            ' Separate line:
+            cy += dy
+            pdfWriter.FillRectangle(brushBlue, startx, cy, columnwidth, 15)
+
+            ' Disease information:
+            cy += 0.7 * dy
+            pdfWriter.DrawString({"Erkrankungsdaten:", "Disease information:"}(x), Font5, brushDBlue, cx, cy)
+            ' Line spacing changes per section: 14 for the header, 12 for the disease data, 10 for
+            ' parameters and exposures, 14 for results and 10 for the footer.
+            dy = 12
+            cy += 1.5 * dy
+            Dim field() = Inf_Diagnose.Split(New [Char]() {"|"c})
+            pdfWriter.DrawString({"             Diagnose: ", "            Diagnosis: "}(x) & field(0), Font1, brushBlack, cx, cy)
+            cy += dy
+            pdfWriter.DrawString({"           ICD10-Kode: ", "           ICD10-code: "}(x) & field(1).Split(New [Char]() {":"c})(1), Font1, brushBlack, cx, cy)
+            cy += dy
+            pdfWriter.DrawString({"           Geschlecht: ", "               Gender: "}(x) & Inf_GG, Font1, brushBlack, cx, cy)
+            cy += dy
+            pdfWriter.DrawString({"         Kalenderjahr: ", "        Calendar year: "}(x) & Inf_CY.ToString("D"), Font1, brushBlack, cx, cy)
+            cy += dy
+            pdfWriter.DrawString({" Alter bei Erkrankung: ", "     Age at diagnosis: "}(x) & Inf_AA.ToString("F1"), Font1, brushBlack, cx, cy)
+            cy += dy
+
+            ' Separate line:
+            pdfWriter.FillRectangle(brushBlue, startx, cy, columnwidth, 13)
+
+            ' Other parameters:
+            dy = 10
+            cy += dy
+            pdfWriter.DrawString({"Weitere Parameter", "Other parameters"}(x), Font7, brushDBlue, cx, cy)
+            ' 0.5 * 10 = 5 adds a half-line gap below the section title.
+            cy += 0.5 * dy
+            If Inf_PZ_code = 34 Then
+                Select Case smk_status
+
+                    Case < 0
+                        cy += dy
+                        pdfWriter.DrawString({"                 Rauchverhalten: unbekannt", "                 Smoking status: unknown"}(x), Font3, brushBlack, cx, cy)
+
+                    Case 0
+                        cy += dy
+                        pdfWriter.DrawString({"                 Rauchverhalten: nie-Raucher", "                 Smoking status: never-smoker"}(x), Font3, brushBlack, cx, cy)
+
+                    Case > 0
+                        cy += dy
+                        pdfWriter.DrawString({"                 Rauchverhalten: jemals-Raucher", "                 Smoking status: ever-smoker"}(x), Font3, brushBlack, cx, cy)
+                        cy += dy
+                        pdfWriter.DrawString({"          Rauchintensität [ZpT]: ", "        Smoking intensity [cpd]: "}(x) & smk_cpd.ToString("F1"), Font3, brushBlack, cx, cy)
+                        cy += dy
+                        pdfWriter.DrawString({"              Rauchdauer [Jahr]: ", "             Time smoked [year]: "}(x) & smk_time_smoked.ToString("F0"), Font3, brushBlack, cx, cy)
+                        cy += dy
+                        pdfWriter.DrawString({"  Zeit als nicht-Raucher [Jahr]: ", " Time since quit smoking [year]: "}(x) & smk_time_quit.ToString("F0"), Font3, brushBlack, cx, cy)
+
+                End Select
+
+            End If
+            cy += dy
+            pdfWriter.DrawString({"              Stichprobenumfang: ", "          Size of random sample: "}(x) & sample_size.ToString("D"), Font3, brushBlack, cx, cy)
+            cy += dy
+            pdfWriter.DrawString({"Startwert des Zufallsgenerators: ", "                    Random seed: "}(x) & random_seed.ToString("D"), Font3, brushBlack, cx, cy)
+            cy += dy
+
+            ' Exposure history:
+            pdfWriter.FillRectangle(brushBlue, startx, cy, columnwidth, 13)
+            cy += dy
+            pdfWriter.DrawString({"Expositionsgeschichte", "Exposure history"}(x), Font7, brushDBlue, cx, cy)
+            cy += 0.5 * dy
 
             cy += dy
-            pdfWriter.DrawString(s, Font3, brushBlack, cx, cy)
+            pdfWriter.DrawString({"Nr. Alter Dauer(St) Strahlungsart   Dosiseinheit  Dosisverteilung Par1    Par2    Par3", "No. Age   Time(hr)  Radiation type  Dose unit     Dose distr.     Par1    Par2    Par3"}(x), Font4, brushBlack, cx, cy)
 
-        Next
+            For i As Integer = 0 To Nx - 1
 
-        If radon_model_warning = True Then
+                Dim a As String
+                If x_AX(i) < 0.0 Then
+                    a = "  -  "
+                Else
+                    a = String.Format("{0,5:F1}", x_AX(i))
+                End If
+
+                Dim s = "{0,-2:d} {1,5} {2,9:G}  {3,-22} {4,-5} {5,-10}   {6,7:G} {7,7:G} {8,7:G} "
+                s = String.Format(s, i + 1, a, x_dT(i), rtout(x_RT(i)), dunit(x_RT(i)), ddistr(x_DD(i)),
+                        x_P1(i), x_P2(i), x_P3(i))
+
+                cy += dy
+                pdfWriter.DrawString(s, Font3, brushBlack, cx, cy)
+
+            Next
+
+            If radon_model_warning = True Then
+                cy += dy
+                pdfWriter.DrawString({"Warnung! Z-Werte für Lungenkrebs nach (beruflicher) Radonexposition im Wismut-Bergbau", "Warning! Z values for lung cancer after (occupational) radon exposure in the Wismut mining"}(x), Font6, brushDRed, cx, cy)
+                cy += dy
+                pdfWriter.DrawString({"sind nur gültig für Lungenkrebsfälle, die erstmals 1960 oder später bei der Wismut beschäftigt", "company are only valid for the cases first hired by Wismut AG in 1960 or later and diagnosed"}(x), Font6, brushDRed, cx, cy)
+                cy += dy
+                pdfWriter.DrawString({"waren und deren Lungenkrebs-Diagnose spätestens 15 Jahre nach letzter Exposition gestellt wurden.", "at latest 15 years after the last exposure"}(x), Font6, brushDRed, cx, cy)
+            End If
+
+
+            ' Separate line:
+            dy = 14
             cy += dy
-            pdfWriter.DrawString({"Warnung! Z-Werte für Lungenkrebs nach (beruflicher) Radonexposition im Wismut-Bergbau", "Warning! Z values for lung cancer after (occupational) radon exposure in the Wismut mining"}(x), Font6, brushDRed, cx, cy)
+            pdfWriter.FillRectangle(brushDGreen, startx, cy, columnwidth, 13)
+
+            ' Probability of causation:
+            cy += 0.7 * dy
+            pdfWriter.DrawString({"Zusammenhangswahrscheinlichkeit", "Assigned share (probability of causation)"}(x), Font5, brushBlack, cx, cy)
+            ' 504 / 7 = 72 points per result column. The five values sit at cx + 1..5 columns, with
+            ' the median in column 3.
+            Dim dx As Integer = columnwidth / 7
             cy += dy
-            pdfWriter.DrawString({"sind nur gültig für Lungenkrebsfälle, die erstmals 1960 oder später bei der Wismut beschäftigt", "company are only valid for the cases first hired by Wismut AG in 1960 or later and diagnosed"}(x), Font6, brushDRed, cx, cy)
+            pdfWriter.DrawString({"Median", "Median"}(x), Font2, brushBlack, cx + 3 * dx, cy)
+            cy += 0.7 * dy
+            ' Shifted 12 points left because " (50%-ile)" is wider than "Median" and should sit
+            ' centred beneath it.
+            pdfWriter.DrawString({" (50%-ile)", " (50%-ile)"}(x), Font2, brushBlack, cx + 3 * dx - 12, cy)
+
             cy += dy
-            pdfWriter.DrawString({"waren und deren Lungenkrebs-Diagnose spätestens 15 Jahre nach letzter Exposition gestellt wurden.", "at latest 15 years after the last exposure"}(x), Font6, brushDRed, cx, cy)
-        End If
+            pdfWriter.DrawString(String.Format("{0,-10:G2}", zci95(0)), Font1, brushBlack, cx + 1 * dx, cy)
+            pdfWriter.DrawString(String.Format("{0,-10:G2}", zci68(0)), Font1, brushBlack, cx + 2 * dx, cy)
+            pdfWriter.DrawString(String.Format("{0,-10:G2}", z50), Font2, brushBlack, cx + 3 * dx, cy)
+            pdfWriter.DrawString(String.Format("{0,-10:G2}", zci68(1)), Font1, brushBlack, cx + 4 * dx, cy)
+            pdfWriter.DrawString(String.Format("{0,-10:G2}", zci95(1)), Font1, brushBlack, cx + 5 * dx, cy)
+
+            Dim lPenDGreen = FlexCel.Core.TUIPen.Create(FlexCel.Core.Colors.DarkOliveGreen)
+            lPenDGreen.Width = 1.0
+            cy += dy
+            pdfWriter.DrawString("68%" & {"KI", "CI"}(x), Font1, brushBlack, cx + 3 * dx, cy)
+            ' Bracket lines are measured from startx, not cx. The 68% bracket runs from 2.3 * 72
+            ' (rounded to 166) to 4.25 * 72 = 306. It leaves a gap between 3 and 3.8 columns for the
+            ' label.
+            pdfWriter.DrawLine(lPenDGreen, startx + CInt(2.3 * dx), cy, startx + 3 * dx, cy)
+            pdfWriter.DrawLine(lPenDGreen, startx + CInt(3.8 * dx), cy, startx + CInt(4.25 * dx), cy)
+            ' The end ticks rise dy / 2 = 7 points toward the interval values.
+            pdfWriter.DrawLine(lPenDGreen, startx + CInt(2.3 * dx), cy, startx + CInt(2.3 * dx), cy - CInt(dy / 2))
+            pdfWriter.DrawLine(lPenDGreen, startx + CInt(4.25 * dx), cy, startx + CInt(4.25 * dx), cy - CInt(dy / 2))
+            cy += dy
+            pdfWriter.DrawString("95%" & {"KI", "CI"}(x), Font1, brushBlack, cx + 3 * dx, cy)
+            ' The 95% bracket spans 1.3 to 5.25 columns (94 to 378 points). Its ticks rise 1.5 * dy =
+            ' 21 points, past the 68% line up to the value row.
+            pdfWriter.DrawLine(lPenDGreen, startx + CInt(1.3 * dx), cy, startx + 3 * dx, cy)
+            pdfWriter.DrawLine(lPenDGreen, startx + CInt(3.8 * dx), cy, startx + CInt(5.25 * dx), cy)
+            pdfWriter.DrawLine(lPenDGreen, startx + CInt(1.3 * dx), cy, startx + CInt(1.3 * dx), cy - CInt(1.5 * dy))
+            pdfWriter.DrawLine(lPenDGreen, startx + CInt(5.25 * dx), cy, startx + CInt(5.25 * dx), cy - CInt(1.5 * dy))
+
+            ' Separate line:
+            dy = 10
+            cy += dy
+            pdfWriter.FillRectangle(brushLGray, startx, cy, columnwidth, 13)
+
+            ' Footer:
+            cy += dy
+
+            Dim footer = String.Join("", {"ProZES v.", prozes_version, ", ", String.Format({"ausgeführt am: {0},", "run at: {0},"}(x), DateTime.Now), {" Laufzeit: " & runtime.ToString("F3") & " Sekunden", " runtime: " & runtime.ToString("F3") & " seconds"}(x)})
+
+            pdfWriter.DrawString(footer, Font6, brushGray, cx, cy)
 
 
-        ' Separate line:
-        dy = 14
-        cy += dy
-        pdfWriter.FillRectangle(brushDGreen, startx, cy, columnwidth, 13)
+            ' logotypes:
+            cy += 2 * dy
+            pdfWriter.DrawImage(PicA4A, New FlexCel.Core.TUIRectangle(cx, cy, 100, 37), Nothing)
 
-        ' Probability of causation:
-        cy += 0.7 * dy
-        pdfWriter.DrawString({"Zusammenhangswahrscheinlichkeit", "Assigned share (probability of causation)"}(x), Font5, brushBlack, cx, cy)
-        ' 504 / 7 = 72 points per result column. The five values sit at cx + 1..5 columns, with
-        ' the median in column 3.
-        Dim dx As Integer = columnwidth / 7
-        cy += dy
-        pdfWriter.DrawString({"Median", "Median"}(x), Font2, brushBlack, cx + 3 * dx, cy)
-        cy += 0.7 * dy
-        ' Shifted 12 points left because " (50%-ile)" is wider than "Median" and should sit
-        ' centred beneath it.
-        pdfWriter.DrawString({" (50%-ile)", " (50%-ile)"}(x), Font2, brushBlack, cx + 3 * dx - 12, cy)
-
-        cy += dy
-        pdfWriter.DrawString(String.Format("{0,-10:G2}", zci95(0)), Font1, brushBlack, cx + 1 * dx, cy)
-        pdfWriter.DrawString(String.Format("{0,-10:G2}", zci68(0)), Font1, brushBlack, cx + 2 * dx, cy)
-        pdfWriter.DrawString(String.Format("{0,-10:G2}", z50), Font2, brushBlack, cx + 3 * dx, cy)
-        pdfWriter.DrawString(String.Format("{0,-10:G2}", zci68(1)), Font1, brushBlack, cx + 4 * dx, cy)
-        pdfWriter.DrawString(String.Format("{0,-10:G2}", zci95(1)), Font1, brushBlack, cx + 5 * dx, cy)
-
-        Dim lPenDGreen = FlexCel.Core.TUIPen.Create(FlexCel.Core.Colors.DarkOliveGreen)
-        lPenDGreen.Width = 1.0
-        cy += dy
-        pdfWriter.DrawString("68%" & {"KI", "CI"}(x), Font1, brushBlack, cx + 3 * dx, cy)
-        ' Bracket lines are measured from startx, not cx. The 68% bracket runs from 2.3 * 72
-        ' (rounded to 166) to 4.25 * 72 = 306. It leaves a gap between 3 and 3.8 columns for the
-        ' label.
-        pdfWriter.DrawLine(lPenDGreen, startx + CInt(2.3 * dx), cy, startx + 3 * dx, cy)
-        pdfWriter.DrawLine(lPenDGreen, startx + CInt(3.8 * dx), cy, startx + CInt(4.25 * dx), cy)
-        ' The end ticks rise dy / 2 = 7 points toward the interval values.
-        pdfWriter.DrawLine(lPenDGreen, startx + CInt(2.3 * dx), cy, startx + CInt(2.3 * dx), cy - CInt(dy / 2))
-        pdfWriter.DrawLine(lPenDGreen, startx + CInt(4.25 * dx), cy, startx + CInt(4.25 * dx), cy - CInt(dy / 2))
-        cy += dy
-        pdfWriter.DrawString("95%" & {"KI", "CI"}(x), Font1, brushBlack, cx + 3 * dx, cy)
-        ' The 95% bracket spans 1.3 to 5.25 columns (94 to 378 points). Its ticks rise 1.5 * dy =
-        ' 21 points, past the 68% line up to the value row.
-        pdfWriter.DrawLine(lPenDGreen, startx + CInt(1.3 * dx), cy, startx + 3 * dx, cy)
-        pdfWriter.DrawLine(lPenDGreen, startx + CInt(3.8 * dx), cy, startx + CInt(5.25 * dx), cy)
-        pdfWriter.DrawLine(lPenDGreen, startx + CInt(1.3 * dx), cy, startx + CInt(1.3 * dx), cy - CInt(1.5 * dy))
-        pdfWriter.DrawLine(lPenDGreen, startx + CInt(5.25 * dx), cy, startx + CInt(5.25 * dx), cy - CInt(1.5 * dy))
-
-        ' Separate line:
-        dy = 10
-        cy += dy
-        pdfWriter.FillRectangle(brushLGray, startx, cy, columnwidth, 13)
-
-        ' Footer:
-        cy += dy
-
-        Dim footer = String.Join("", {"ProZES v.", prozes_version, ", ", String.Format({"ausgeführt am: {0},", "run at: {0},"}(x), DateTime.Now), {" Laufzeit: " & runtime.ToString("F3") & " Sekunden", " runtime: " & runtime.ToString("F3") & " seconds"}(x)})
-
-        pdfWriter.DrawString(footer, Font6, brushGray, cx, cy)
+            ' The second logo has a separate image for each language.
+            If x = 0 Then
+                pdfWriter.DrawImage(PicA4B, New FlexCel.Core.TUIRectangle(cx + 300, cy + 5, 169, 21), Nothing)
+            Else
+                pdfWriter.DrawImage(PicA4BR, New FlexCel.Core.TUIRectangle(cx + 300, cy + 5, 169, 21), Nothing)
+            End If
 
 
-        ' logotypes:
-        cy += 2 * dy
-        pdfWriter.DrawImage(PicA4A, New FlexCel.Core.TUIRectangle(cx, cy, 100, 37), Nothing)
-
-        ' The second logo has a separate image for each language.
-        If x = 0 Then
-            pdfWriter.DrawImage(PicA4B, New FlexCel.Core.TUIRectangle(cx + 300, cy + 5, 169, 21), Nothing)
-        Else
-            pdfWriter.DrawImage(PicA4BR, New FlexCel.Core.TUIRectangle(cx + 300, cy + 5, 169, 21), Nothing)
-        End If
-
-
-        ' EndDoc finishes the PDF in the stream, so it must run before the stream is closed.
-        pdfWriter.EndDoc()
+            ' EndDoc finishes the PDF in the stream, so it must run before the stream is closed.
+            pdfWriter.EndDoc()
+        Catch
+            ' A report that could not be finished is closed and not left behind half written.
+            fileoutput.Close() : IO.File.Delete(saveFileDialog.FileName)
+            Throw
+        End Try
         fileoutput.Close()
         Return True
 

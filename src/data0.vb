@@ -471,8 +471,7 @@ Module data0
 
     ''' <summary>
     ''' Same search as query_incidence, keyed by sex and year only. If no row has this sex, count
-    ''' stays 0. Any positive cy then returns the placeholder, with Year 0, Sex 0 and all-zero
-    ''' populations, flagged extrapolated.
+    ''' stays 0 and Nothing is returned.
     ''' </summary>
     Public Function query_population(ByVal cy As Integer, ByVal ss As Integer) As population
         Dim count As Integer = 0
@@ -496,7 +495,7 @@ Module data0
         Next
 
         'No data for CY tool yet; take also CY population data for calculations
-        If cy > count Then
+        If count > 0 And cy > count Then
             latest.extrapolated = True
             Return latest
         End If

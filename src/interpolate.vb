@@ -87,7 +87,7 @@ Module interpolate
             Else
                 If s >= xtab(n - 1) Then
                     ' Extrapolation to the right of xtab[n-1]
-                    r = (s - xtab(n - 1)) * (ftab(n - 1) + 0.5 * (ftab(n - 2) + (xtab(n - 1) - xtab(n - 2)) * c(0, n - 2)) * (s - xtab(n - 1)))
+                    r = (s - xtab(n - 1)) * (ftab(n - 1) + 0.5 * (c(0, n - 2) + (xtab(n - 1) - xtab(n - 2)) * c(1, n - 2)) * (s - xtab(n - 1)))
                     rinte -= l * (f(n - 1) + r)
 
                 Else

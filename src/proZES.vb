@@ -648,7 +648,7 @@ Module ProZES
                 ERR_rnd1 = ERR_rnd1 * stpr * gcity / fd
 
                 If ERR_rnd1 / rlam > 1000000 Then
-                    Console.WriteLine("aa {0}, ax {1}, gg {2}, base {3}, EAR {4}, ERR {5}, Mod.type {6}, rlam {7}", aa, xage(j), gender, EAR_main, ERR_main, ERR_rnd0, model_main.type, rlam)
+                    Console.WriteLine("aa {0}, ax {1}, gg {2}, base {3}, EAR {4}, ERR {5}, Mod.type {6}, rlam {7}", aa, xage(j), gender, EAR_main, ERR_main, ERR_rnd0, model_main?.type, rlam)
                 End If
 
                 ' ti accumulates absolute excess rates and zi accumulates excess relative to the

@@ -1012,6 +1012,8 @@ Partial Public Class Top
     End Sub
 
     Private Sub selectCancer_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles selectCancer.SelectionChanged
+        ' Rebinding Cancers clears the selection (-1) until ChangeUILanguage restores it.
+        If selectCancer.SelectedIndex < 0 Then Exit Sub
         cancod = Cancers(selectCancer.SelectedIndex).Icd10Code
         candescr = Cancers(selectCancer.SelectedIndex).descr
         ' Both boxes are enabled first, so a lock from an earlier sex-specific cancer is lifted.
@@ -1551,7 +1553,7 @@ Partial Public Class Top
         ' The box proposes 64, the start-up seed, not the current one.
         Dim sSeed As String = InputBox(New String() {"Neuen Wert eingeben", "Input new value"}(ixLang), New String() {"Startwert des Zufallsgenerators", "Random seed"}(ixLang), "64")
         Dim iSeed As Integer = RandomSeed
-        Integer.TryParse(sSeed, iSeed)
+        If Not Integer.TryParse(sSeed, iSeed) Then iSeed = RandomSeed
         RandomSeed = iSeed : ShowRed()
     End Sub
 
@@ -1807,31 +1809,34 @@ Partial Public Class Top
                     xls.Open(fn)
             End Select
             xls.ActiveSheet = 1 'first sheet always!
+            ' Every value is read into a local first and taken over only when the whole file has
+            ' been read without a failure, so a bad file leaves the case as it was.
+            Dim gender_inp, by_inp, dy_inp, cancod_inp, smkstatus_inp As Integer, smkinfo_inp As Boolean
             'personal_data:
-            If xls.GetCellValue(2, 2).ToString.ToUpper = "M" Then gender = 1 Else If xls.GetCellValue(2, 2).ToString.ToUpper = "F" Then gender = 2 Else fail = 1
+            If xls.GetCellValue(2, 2).ToString.ToUpper = "M" Then gender_inp = 1 Else If xls.GetCellValue(2, 2).ToString.ToUpper = "F" Then gender_inp = 2 Else fail = 1
             Try
-                BirthYear2 = xls.GetCellValue(3, 2)
+                by_inp = xls.GetCellValue(3, 2)
             Catch ex As Exception
                 fail = 2
             End Try
             Try
-                DiagnoseYear2 = xls.GetCellValue(4, 2)
+                dy_inp = xls.GetCellValue(4, 2)
             Catch ex As Exception
                 fail = 3
             End Try
             Try
-                cancod = xls.GetCellValue(5, 2)
+                cancod_inp = xls.GetCellValue(5, 2)
             Catch ex As Exception
                 fail = 4
             End Try
             ' Lung cancer data
             Try
-                smkstatus = xls.GetCellValue(3, 6)
+                smkstatus_inp = xls.GetCellValue(3, 6)
             Catch ex As Exception
                 fail = 61
             End Try
             Try
-                smkinfo = xls.GetCellValue(4, 6)
+                smkinfo_inp = xls.GetCellValue(4, 6)
             Catch ex As Exception
                 fail = 62
             End Try
@@ -1857,7 +1862,7 @@ Partial Public Class Top
             End Try
             'exposures:
             Dim sn As Integer = 9
-            exposure_list = New ObjectModel.ObservableCollection(Of exposure)
+            Dim exposure_inp As New ObjectModel.ObservableCollection(Of exposure)
             Dim ix As Integer = 0
             ' Exposure rows continue while column 1 holds a number. Save_Data writes the text
             ' "[Stop]" below the last row, which ends the loop.
@@ -1878,13 +1883,15 @@ Partial Public Class Top
                     ee.Parameter1 = xls.GetCellValue(sn, 6)
                     ee.Parameter2 = xls.GetCellValue(sn, 7)
                     ee.Parameter3 = xls.GetCellValue(sn, 8)
-                    exposure_list.Add(ee)
+                    exposure_inp.Add(ee)
                     sn += 1
                 Catch ex As Exception
                     fail = 50
                     Exit While
                 End Try
             End While
+            ' A case needs at least one exposure row.
+            If exposure_inp.Count = 0 Then fail = 50
             ' fail keeps only the last failure code: 1 gender, 2 birth year, 3 diagnosis year, 4
             ' cancer code, 61 to 65 the smoking cells, 50 an exposure row.
             If fail > 0 Then
@@ -1892,6 +1899,8 @@ Partial Public Class Top
             Else
                 MessageBox.Show(New String() {"Eingabedaten aus Datei: ", "Input data from the file: "}(ixLang) & IO.Path.GetFileName(ofd.FileName), "Input", MessageBoxButton.OK, MessageBoxImage.Information)
             End If
+            gender = gender_inp : BirthYear2 = by_inp : DiagnoseYear2 = dy_inp : cancod = cancod_inp
+            smkstatus = smkstatus_inp : smkinfo = smkinfo_inp : exposure_list = exposure_inp
 
             If gender = 1 Then chkMale.IsChecked = True Else chkFemale.IsChecked = True
             ' IndexOf gives -1 for a year outside the list, which leaves the combo box without a

@@ -40,6 +40,9 @@ Public Class Data0Tests
         Assert.Equal(-1.0, data0.get_L0_N0(50, 2010, 40, 1)(0))
         ' and a year before the first gives none either
         Assert.Equal(-1.0, data0.get_L0_N0(16, 2000, 40, 1)(0))
+        ' nor a population for a sex without rows
+        data0.population_data = data0.population_data.Where(Function(p) p.Sex = 1).ToList()
+        Assert.Equal(-1.0, data0.get_L0_N0(16, 2010, 40, 2)(1))
     End Sub
 
 End Class

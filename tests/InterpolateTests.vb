@@ -38,9 +38,15 @@ Public Class InterpolateTests
         Assert.Equal(12.25 + 3.5 - 0.25 - 0.5, interpolate.splintegral(x, f, 0.5, 3.5), 9)
         Assert.Equal(12.25 + 3.5 - 1 + 1, interpolate.splintegral(x, f, -1.0, 3.5), 9)
         Assert.Equal(-(12.25 + 3.5 - 0.25 - 0.5), interpolate.splintegral(x, f, 3.5, 0.5), 9)
+        ' and right of the table too: from 7 to 10
+        Assert.Equal(110.0 - 56, interpolate.splintegral(x, f, 7, 10), 9)
         ' a smooth curve: integral of sin(x/2) from 0 to 8 is 2 - 2 cos 4
         Dim s = x.Select(Function(v) Math.Sin(v / 2)).ToArray()
         Assert.Equal(2 - 2 * Math.Cos(4), interpolate.splintegral(x, s, 0, 8), 2)
+        ' beyond 8 it goes on with the value and slope of the spline at 8
+        Dim y2 = interpolate.splcoeff(x, s)
+        Dim slope = (s(8) - interpolate.splint(y2, x, s, 8 - 0.000001)) / 0.000001
+        Assert.Equal(interpolate.splintegral(x, s, 0, 8) + s(8) + slope / 2, interpolate.splintegral(x, s, 0, 9), 5)
         Assert.Equal(0.0, interpolate.splintegral({0.0, 1}, {1.0, 3}, 0, 1))
     End Sub
 
