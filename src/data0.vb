@@ -268,8 +268,8 @@ Module data0
             ' empty rows and ends through the Catch.
             While Not xls.GetCellValue(row, 1).ToString.Equals("[Stop]")
                 Dim m As String = CStr(xls.GetCellValue(row, 1)) 'Vermerk
-                Dim cancanti As Integer = Cancer_Code.Item(m)
-                Dim cancantiyear As Integer = CInt(xls.GetCellValue(row, 2)) 'Calender year for which data has to be read
+                Dim cancode As Integer = Cancer_Code.Item(m)
+                Dim cy As Integer = CInt(xls.GetCellValue(row, 2)) 'Calender year for which data has to be read
                 Dim g As String = CStr(xls.GetCellValue(row, 3)) 'Sex
                 ' The comparison is exact and case-sensitive. The population sheet spells the same
                 ' labels with a capital letter.
@@ -282,13 +282,13 @@ Module data0
                     build_incidence_data = Nothing
                     Exit Function
                 End If
-                Dim white As New data0.incidence_rate(m, cancantiyear, s)
-                white.CancerCode = cancanti
+                Dim entry As New data0.incidence_rate(m, cy, s)
+                entry.CancerCode = cancode
                 ' The rate for age midpoint i is in column i + 4.
-                For i As Integer = 0 To white.AgeMidpoints.Count - 1
-                    white.Rates(i) = CDbl(xls.GetCellValue(row, i + 4))
+                For i As Integer = 0 To entry.AgeMidpoints.Count - 1
+                    entry.Rates(i) = CDbl(xls.GetCellValue(row, i + 4))
                 Next
-                incidence_data.Add(white)
+                incidence_data.Add(entry)
                 row += 1
             End While
 
@@ -317,7 +317,7 @@ Module data0
             Dim row As Integer = 2
 
             While Not xls.GetCellValue(row, 1).Equals("[Stop]")
-                Dim y16 As Integer = CInt(xls.GetCellValue(row, 2)) 'Calender year for which data has to be read
+                Dim cy As Integer = CInt(xls.GetCellValue(row, 2)) 'Calender year for which data has to be read
                 Dim g As String = CStr(xls.GetCellValue(row, 1)) 'Sex
                 If g.Equals("Männlich") Then
                     s = male
@@ -328,11 +328,11 @@ Module data0
                     build_population_data = Nothing
                     Exit Function
                 End If
-                Dim white As New population(y16, s)
-                For i As Integer = 0 To white.AgeMidpoints.Count - 1
-                    white.Populations(i) = CDbl(xls.GetCellValue(row, i + 3))
+                Dim entry As New population(cy, s)
+                For i As Integer = 0 To entry.AgeMidpoints.Count - 1
+                    entry.Populations(i) = CDbl(xls.GetCellValue(row, i + 3))
                 Next
-                population_data.Add(white)
+                population_data.Add(entry)
                 row += 1
             End While
 
@@ -436,25 +436,25 @@ Module data0
         ' Year 0 lets any real year replace this placeholder in the search for the latest year.
         Dim latest As incidence_rate = New incidence_rate("", 0, 0) 'For Extrapolation
 
-        For Each black As incidence_rate In incidence_data
-            If black.CancerCode = cc And black.Sex = ss Then
+        For Each entry As incidence_rate In incidence_data
+            If entry.CancerCode = cc And entry.Sex = ss Then
                 warnflag = True
-                If black.Year = cy Then
+                If entry.Year = cy Then
                     'Only one dimension found; only one CC at a time
-                    Return black
+                    Return entry
                 End If
                 'For extrapolation
-                If black.Year > count Then
-                    count = black.Year
-                    latest.MorphologyCode = black.MorphologyCode
-                    latest.CancerCode = black.CancerCode
-                    latest.Year = black.Year
-                    latest.Sex = black.Sex
-                    latest.NormalizationFactor = black.NormalizationFactor
+                If entry.Year > count Then
+                    count = entry.Year
+                    latest.MorphologyCode = entry.MorphologyCode
+                    latest.CancerCode = entry.CancerCode
+                    latest.Year = entry.Year
+                    latest.Sex = entry.Sex
+                    latest.NormalizationFactor = entry.NormalizationFactor
                     ' The arrays are assigned, not copied, so the returned object shares them with
                     ' the stored entry.
-                    latest.AgeMidpoints = black.AgeMidpoints
-                    latest.Rates = black.Rates
+                    latest.AgeMidpoints = entry.AgeMidpoints
+                    latest.Rates = entry.Rates
                 End If
                 'End extrapolation
             End If
@@ -477,19 +477,19 @@ Module data0
         Dim count As Integer = 0
         Dim latest As population = New population(0, 0) 'For Extrapolation
 
-        For Each black As population In population_data
-            If black.Sex = ss Then
-                If black.Year = cy Then
+        For Each entry As population In population_data
+            If entry.Sex = ss Then
+                If entry.Year = cy Then
                     'Only one dimension present; only one year and one sex at a time 
-                    Return black
+                    Return entry
                 End If
                 'For extrapolation
-                If black.Year > count Then
-                    count = black.Year
-                    latest.Year = black.Year
-                    latest.Sex = black.Sex
-                    latest.AgeMidpoints = black.AgeMidpoints
-                    latest.Populations = black.Populations
+                If entry.Year > count Then
+                    count = entry.Year
+                    latest.Year = entry.Year
+                    latest.Sex = entry.Sex
+                    latest.AgeMidpoints = entry.AgeMidpoints
+                    latest.Populations = entry.Populations
                 End If
             End If
         Next
