@@ -733,7 +733,7 @@ Partial Public Class Top
         End Set
     End Property
     Private _by As Integer
-    Public Property BirthYear2 As Integer                                                   ' Geburtsjahr
+    Public Property BirthYear As Integer                                                   ' Geburtsjahr
         Get
             Return _by
         End Get
@@ -742,7 +742,7 @@ Partial Public Class Top
         End Set
     End Property
     Private Shared _cy As Integer
-    Public Shared Property DiagnoseYear2 As Integer                                                   ' Diagnosejahr
+    Public Shared Property DiagnoseYear As Integer                                                   ' Diagnosejahr
         Get
             Return _cy
         End Get
@@ -974,16 +974,16 @@ Partial Public Class Top
     End Sub
 
     Private Sub selectDiagnoseyear_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles selectDiagnoseyear.SelectionChanged
-        DiagnoseYear2 = selectDiagnoseyear.SelectedItem
+        DiagnoseYear = selectDiagnoseyear.SelectedItem
         ' Age at diagnosis is the diagnosis year minus the birth year, e.g. 2010 - 1940 = 70. It
         ' caps the smoking-age slider.
-        AgeAtDiagnosis = DiagnoseYear2 - CInt(selectBirthyear.SelectedItem)
+        AgeAtDiagnosis = DiagnoseYear - CInt(selectBirthyear.SelectedItem)
         SmkHist.Maximum = AgeAtDiagnosis
         ' Medians are loaded only for lung cancer with an ever-smoker whose habits are unknown;
         ' entered habits are kept.
         If (cancod = 34 And RadioButton1.IsChecked = True) And chkSmkUnknown.IsChecked = True Then
-            SmkHist.UpperValue = GermanMedianAusstieg(BirthYear2, gender)
-            SmkHist.LowerValue = GermanMedianEinstieg(BirthYear2, gender)
+            SmkHist.UpperValue = GermanMedianAusstieg(BirthYear, gender)
+            SmkHist.LowerValue = GermanMedianEinstieg(BirthYear, gender)
             SmokingDuration = SmkHist.UpperValue - SmkHist.LowerValue
         End If
         ' Radon types (items 1 and 2) are enabled only for lung cancer; other cancers offer only
@@ -999,13 +999,13 @@ Partial Public Class Top
     End Sub
 
     Private Sub selectBirthyear_SelectionChanged(sender As Object, e As SelectionChangedEventArgs) Handles selectBirthyear.SelectionChanged
-        BirthYear2 = selectBirthyear.SelectedItem
-        AgeAtDiagnosis = DiagnoseYear2 - BirthYear2
+        BirthYear = selectBirthyear.SelectedItem
+        AgeAtDiagnosis = DiagnoseYear - BirthYear
         SmkHist.Maximum = AgeAtDiagnosis
         If (cancod = 34 And RadioButton1.IsChecked = True) And chkSmkUnknown.IsChecked = True Then
             CigarettesPerDay = GermanMedianCPD(AgeAtDiagnosis, gender)
-            SmkHist.UpperValue = GermanMedianAusstieg(BirthYear2, gender)
-            SmkHist.LowerValue = GermanMedianEinstieg(BirthYear2, gender)
+            SmkHist.UpperValue = GermanMedianAusstieg(BirthYear, gender)
+            SmkHist.LowerValue = GermanMedianEinstieg(BirthYear, gender)
             SmokingDuration = SmkHist.UpperValue - SmkHist.LowerValue
         End If
         ShowRed()
@@ -1104,7 +1104,7 @@ Partial Public Class Top
         Next
         If Not InputErrors Then
             result = New Results(ixLang, ne)  ' reset results
-            result = ProZES.RunProZES(runIndicator, cancod, candescr, DiagnoseYear2, gender, AgeAtDiagnosis, SimulationSampleSize, xt0, xnx, xdr, xdmean, xdd, xdpar, smkstatus, CigarettesPerDay, SmokingDuration, YearsSinceQuit, Quantiles, QuantileEstimates, QuantileZValues, RandomSeed, ixLang, pzver, OutputDistribution)
+            result = ProZES.RunProZES(runIndicator, cancod, candescr, DiagnoseYear, gender, AgeAtDiagnosis, SimulationSampleSize, xt0, xnx, xdr, xdmean, xdd, xdpar, smkstatus, CigarettesPerDay, SmokingDuration, YearsSinceQuit, Quantiles, QuantileEstimates, QuantileZValues, RandomSeed, ixLang, pzver, OutputDistribution)
             Report.Document = result.make_flow_document(ixLang) ' create report
             NotifyPropertyChanged("Report")  ' update the GUI
             make_plot(Quantiles, QuantileEstimates, QuantileZValues)
@@ -1150,10 +1150,10 @@ Partial Public Class Top
         ' Birth year and age are refreshed from the combo boxes, and gender is set first, because
         ' all three median functions depend on them.
         If (cancod = 34 And RadioButton1.IsChecked = True) And chkSmkUnknown.IsChecked = True Then
-            BirthYear2 = CInt(selectBirthyear.SelectedItem) : AgeAtDiagnosis = CInt(selectDiagnoseyear.SelectedItem) - BirthYear2
+            BirthYear = CInt(selectBirthyear.SelectedItem) : AgeAtDiagnosis = CInt(selectDiagnoseyear.SelectedItem) - BirthYear
             CigarettesPerDay = GermanMedianCPD(AgeAtDiagnosis, gender)
-            SmkHist.UpperValue = GermanMedianAusstieg(BirthYear2, gender)
-            SmkHist.LowerValue = GermanMedianEinstieg(BirthYear2, gender)
+            SmkHist.UpperValue = GermanMedianAusstieg(BirthYear, gender)
+            SmkHist.LowerValue = GermanMedianEinstieg(BirthYear, gender)
             SmokingDuration = SmkHist.UpperValue - SmkHist.LowerValue
         End If
         ShowRed()
@@ -1162,10 +1162,10 @@ Partial Public Class Top
     Private Sub chkFemale_Checked(sender As Object, e As RoutedEventArgs) Handles chkFemale.Checked
         gender = 2
         If (cancod = 34 And RadioButton1.IsChecked = True) And chkSmkUnknown.IsChecked = True Then
-            BirthYear2 = CInt(selectBirthyear.SelectedItem) : AgeAtDiagnosis = CInt(selectDiagnoseyear.SelectedItem) - BirthYear2
+            BirthYear = CInt(selectBirthyear.SelectedItem) : AgeAtDiagnosis = CInt(selectDiagnoseyear.SelectedItem) - BirthYear
             CigarettesPerDay = GermanMedianCPD(AgeAtDiagnosis, gender)
-            SmkHist.UpperValue = GermanMedianAusstieg(BirthYear2, gender)
-            SmkHist.LowerValue = GermanMedianEinstieg(BirthYear2, gender)
+            SmkHist.UpperValue = GermanMedianAusstieg(BirthYear, gender)
+            SmkHist.LowerValue = GermanMedianEinstieg(BirthYear, gender)
             SmokingDuration = SmkHist.UpperValue - SmkHist.LowerValue
         End If
         ShowRed()
@@ -1382,8 +1382,8 @@ Partial Public Class Top
         smkinfo = False
         chkSmkUnknown.IsChecked = True
         CigarettesPerDay = GermanMedianCPD(AgeAtDiagnosis, gender)
-        SmkHist.UpperValue = GermanMedianAusstieg(BirthYear2, gender)
-        SmkHist.LowerValue = GermanMedianEinstieg(BirthYear2, gender)
+        SmkHist.UpperValue = GermanMedianAusstieg(BirthYear, gender)
+        SmkHist.LowerValue = GermanMedianEinstieg(BirthYear, gender)
         SmokingDuration = SmkHist.UpperValue - SmkHist.LowerValue
         ShowRed()
     End Sub
@@ -1411,8 +1411,8 @@ Partial Public Class Top
         smkstatus = 1
         SmokingHabits.Visibility = Visibility.Visible
         CigarettesPerDay = GermanMedianCPD(AgeAtDiagnosis, gender)
-        SmkHist.UpperValue = GermanMedianAusstieg(BirthYear2, gender)
-        SmkHist.LowerValue = GermanMedianEinstieg(BirthYear2, gender)
+        SmkHist.UpperValue = GermanMedianAusstieg(BirthYear, gender)
+        SmkHist.LowerValue = GermanMedianEinstieg(BirthYear, gender)
         SmokingDuration = SmkHist.UpperValue - SmkHist.LowerValue
         ShowRed()
     End Sub
@@ -1431,8 +1431,8 @@ Partial Public Class Top
         SmokingHabits.Visibility = Visibility.Collapsed
         ' Unknown status hides the habits but still loads median values for the calculation.
         CigarettesPerDay = GermanMedianCPD(AgeAtDiagnosis, gender)
-        SmkHist.UpperValue = GermanMedianAusstieg(BirthYear2, gender)
-        SmkHist.LowerValue = GermanMedianEinstieg(BirthYear2, gender)
+        SmkHist.UpperValue = GermanMedianAusstieg(BirthYear, gender)
+        SmkHist.LowerValue = GermanMedianEinstieg(BirthYear, gender)
         SmokingDuration = SmkHist.UpperValue - SmkHist.LowerValue
         ShowRed()
     End Sub
@@ -1899,14 +1899,14 @@ Partial Public Class Top
             Else
                 MessageBox.Show(New String() {"Eingabedaten aus Datei: ", "Input data from the file: "}(ixLang) & IO.Path.GetFileName(ofd.FileName), "Input", MessageBoxButton.OK, MessageBoxImage.Information)
             End If
-            gender = gender_inp : BirthYear2 = by_inp : DiagnoseYear2 = dy_inp : cancod = cancod_inp
+            gender = gender_inp : BirthYear = by_inp : DiagnoseYear = dy_inp : cancod = cancod_inp
             smkstatus = smkstatus_inp : smkinfo = smkinfo_inp : exposure_list = exposure_inp
 
             If gender = 1 Then chkMale.IsChecked = True Else chkFemale.IsChecked = True
             ' IndexOf gives -1 for a year outside the list, which leaves the combo box without a
             ' selection.
-            selectBirthyear.SelectedIndex = by_list.IndexOf(BirthYear2)
-            selectDiagnoseyear.SelectedIndex = dy_list.IndexOf(DiagnoseYear2)
+            selectBirthyear.SelectedIndex = by_list.IndexOf(BirthYear)
+            selectDiagnoseyear.SelectedIndex = dy_list.IndexOf(DiagnoseYear)
             Dim scx As Integer = selectCancer.SelectedIndex
             Dim scflag As Boolean = False
             For k As Integer = 0 To Cancers.Count - 1
@@ -2041,12 +2041,12 @@ Partial Public Class Top
                 Exit Sub
             End If
             Try
-                xls.SetCellValue(3, 2, BirthYear2, nn)
+                xls.SetCellValue(3, 2, BirthYear, nn)
             Catch xe As Exception
                 fail = 2
             End Try
             Try
-                xls.SetCellValue(4, 2, DiagnoseYear2, nn)
+                xls.SetCellValue(4, 2, DiagnoseYear, nn)
             Catch xe As Exception
                 fail = 3
             End Try
