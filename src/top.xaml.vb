@@ -85,7 +85,7 @@ Partial Public Class Top
             ' is stored as an index and kept across a language switch. An entry with status False
             ' is shown disabled in the combo box.
             Dim _cancers As List(Of cancer) = New List(Of cancer)
-            If ixLang = 0 Or False Then   ' Sprache check
+            If ixLang = 0 Then   ' Sprache check
                 _cancers.Add(New cancer With {.Icd10Code = 16, .descr = "Magenkrebs | ICD10:C16", .status = True})
                 _cancers.Add(New cancer With {.Icd10Code = 18, .descr = "Darmkrebs | ICD10:C18", .status = True})
                 _cancers.Add(New cancer With {.Icd10Code = 34, .descr = "Lungen-, Bronchien- u. Luftröhrenkrebs | ICD10:C33,34", .status = True})
@@ -516,13 +516,12 @@ Partial Public Class Top
             Me.Number = ix
             StartYear = 1990
             WorkTime = 1.0
-            Dim __rt = New RadiationType With {.Index = 0,
+            Radiation = New RadiationType With {.Index = 0,
                 .descr_all = New String() {"Niedrig-Let (Photonen und Electronen)", "TODO"},
                 .LanguageIndex = ixLang,
                 .Unit = "mSv",
                 .status = True
                 }
-            Radiation = __rt
             DoseDistribution = "N"
             Parameter1 = 100.0
             Parameter2 = 0.0
@@ -1667,10 +1666,8 @@ Partial Public Class Top
         s.Filter = "PNG Graphic (*.png)|*.png"
         s.FilterIndex = 1
         If s.ShowDialog Then
-            Dim f = s.FileName
-            Dim m As New OxyPlot.Wpf.PngExporter
             ' Exports 3200 × 3200 pixels at 600 dpi on a white background.
-            OxyPlot.Wpf.PngExporter.Export(Me.ZPlot, f, 3200, 3200, OxyPlot.OxyColors.White, 600)
+            OxyPlot.Wpf.PngExporter.Export(Me.ZPlot, s.FileName, 3200, 3200, OxyPlot.OxyColors.White, 600)
         End If
     End Sub
 
@@ -1870,13 +1867,11 @@ Partial Public Class Top
                 Try
                     ix += 1
                     Dim ee As exposure = New exposure(ix)
-                    Dim knd As RadiationType = New RadiationType
                     ' Each row is read in the order radiation, start year, work time,
                     ' distribution, parameters. The distribution setter resets the parameters, so
                     ' they must be read after it. Column 2 is an index into RadiationTypeList; a
                     ' value outside 0 to 2 throws and ends the loop with code 50.
-                    knd = RadiationTypeList(CInt(xls.GetCellValue(sn, 2)))
-                    ee.Radiation = knd
+                    ee.Radiation = RadiationTypeList(CInt(xls.GetCellValue(sn, 2)))
                     ee.StartYear = xls.GetCellValue(sn, 3)
                     ee.WorkTime = xls.GetCellValue(sn, 4)
                     ee.DoseDistribution = xls.GetCellValue(sn, 5)
