@@ -355,8 +355,6 @@ Public Class Results
         ' PDF layout
         Dim startx = {72, 60}(x)
         Dim starty = {36, 31}(x)
-        Dim columnx = {36, 56}(x)
-        Dim rowy = {108, 138}(x)
         ' 504 points (7 inches) is the width of each coloured band.
         Dim columnwidth = 72 * 7
 

@@ -4,7 +4,6 @@ Imports System.Threading
 
 Public Class dp_converter : Implements IValueConverter
     Private lastGoodString As String = String.Empty
-    Private seplast As Boolean
 
 
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
