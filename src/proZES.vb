@@ -265,7 +265,7 @@ Module ProZES
 
         For i = 0 To zsize - 1
             If i Mod ipm = 0 Then
-                runIndicator.Dispatcher.Invoke(updateRunIndicator, DispatcherPriority.Background, New Object() {ProgressBar.ValueProperty, CDbl(100 * i) / zsize})
+                runIndicator.Dispatcher.Invoke(updateRunIndicator, DispatcherPriority.Background, New Object() {ProgressBar.ValueProperty, 100 * i / zsize})
             End If
             'city
 
@@ -360,7 +360,6 @@ Module ProZES
                     Else
                         lc_model_m = model_lc(0)(1)
                     End If
-                    ReDim lc_beta_m(lc_model_m.Coefficients.Count - 1)
                     lc_beta_m = gaussianmv(rnd, lc_model_m.Coefficients, lc_model_m.CovarianceMatrix)
 
                 End If
@@ -371,7 +370,6 @@ Module ProZES
                     lc_model_f = model_lc(1)(1)
                 End If
 
-                ReDim lc_beta_f(lc_model_f.Coefficients.Count - 1)
                 lc_beta_f = gaussianmv(rnd, lc_model_f.Coefficients, lc_model_f.CovarianceMatrix)
 
                 'radon models
@@ -404,7 +402,6 @@ Module ProZES
                 End If
 
                 model_main = model_c(num_c)
-                ReDim beta_main(model_main.beta.Count - 1)
                 beta_main = gaussianmv(rnd, model_main.beta, model_main.covm)
 
                 'special correction for ESR/ERR mixed models
@@ -439,7 +436,6 @@ Module ProZES
                 End If
 
                 If Not IsNothing(model_special) Then
-                    ReDim beta_special(model_special.beta.Count - 1)
                     beta_special = gaussianmv(rnd, model_special.beta, model_special.covm)
 
                 End If
