@@ -52,12 +52,7 @@ Public Class DoubleSlider
          Dim theText As New FormattedText(i.ToString, Globalization.CultureInfo.CurrentCulture, _
                                           FlowDirection.LeftToRight, New Typeface("Calibri"), 9, Brushes.SteelBlue)
          Height = theText.Height
-         Dim ws As Double = 0.0R 'multi purpose x offset
-         If i = Maximum Then
-            ws = (-theText.Width / 2)
-         Else
-            ws = (-theText.Width / 2)
-         End If
+         Dim ws As Double = -theText.Width / 2 'multi purpose x offset
          ' For Minimum 0, Maximum 100, ActualWidth 200, i 50 and text width 12, x = 100 - 6 - 10 =
          ' 84.
          DC.DrawText(theText, New Point((i - Minimum) * (ActualWidth / (Maximum - Minimum)) + ws - 10, 0))
