@@ -87,7 +87,7 @@ Module ProZES
                 report.error_message = (New String() {"Fehler: unbekannter Krebskode", "Error: unknown cancer code "})(ixLang)
         End Select
 
-        Dim bad As Double() = {2, 5, 10, 20, 30, 50, 100}
+        Dim dose_bk As Double() = {2, 5, 10, 20, 30, 50, 100}
         Dim rr_bk As Double() = Nothing
         Dim bkk_s As Double() = Nothing
 
@@ -103,7 +103,7 @@ Module ProZES
             ' Every LSS code is covered by the Select above, so for kind "LSS" bkk_s is always set
             ' before the sampling loop calls splint.
             If Not rr_bk Is Nothing Then
-                bkk_s = interpolate.splcoeff(bad, rr_bk) 'initialize interpolation
+                bkk_s = interpolate.splcoeff(dose_bk, rr_bk) 'initialize interpolation
             End If
         End If
 
@@ -277,7 +277,7 @@ Module ProZES
                 Dim dose_city = triangle(rnd, 5, 30, 10)
                 ' dose_city is drawn between 5 and 30, inside the spline grid of 2 to 100, so
                 ' splint never extrapolates.
-                Dim c_city = interpolate.splint(bkk_s, bad, rr_bk, dose_city)
+                Dim c_city = interpolate.splint(bkk_s, dose_bk, rr_bk, dose_city)
                 gcity = gcity * c_city
             End If
 
